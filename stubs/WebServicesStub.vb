@@ -57,8 +57,9 @@ Public Module WebServicesStub
 
         Dim ip As IPAddress = Nothing
         If Not IPAddress.TryParse(address, ip) OrElse ip.AddressFamily <> Sockets.AddressFamily.InterNetwork OrElse ip.ToString <> address Then Return Nothing
+        Dim number As Long = ToNumber(address)
         Dim found As String() = (From row In Rows("ranges.csv")
-                                 Where ToNumber(row(0)) <= ToNumber(address) AndAlso ToNumber(address) <= ToNumber(row(1))).FirstOrDefault
+                                 Where ToNumber(row(0)) <= number AndAlso number <= ToNumber(row(1))).FirstOrDefault
         Return New XDocument(<Response><IP><%= address %></IP>
                                  <%= From i In Enumerable.Range(0, Fields.Length) Select New XElement(Fields(i), If(found Is Nothing, "", found(i + 2))) %>
                              </Response>)
