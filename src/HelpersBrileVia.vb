@@ -224,6 +224,8 @@ Public Class WebSetup
                         ' The new pool is not saved to the metabase until CommitChanges.
                         Dim newpool As DirectoryEntry = AppPools.Children.Add(appPoolName, "IIsApplicationPool")
                         newpool.CommitChanges()
+                        newpool.Dispose()
+                        AppPools.Dispose()
                         Log.WriteLine("CreateApplicationPool", "AppPoolCreated. MetabasePath=""" & metabasePath & """, AppPoolName=""" & appPoolName)
 
                     End If
@@ -257,11 +259,13 @@ Public Class WebSetup
                     objVdir.Invoke("AppCreate3", args)
 
                     objVdir.Properties("AppIsolated")(0) = "2"
+                    objVdir.CommitChanges()
                     Log.WriteLine("AssignVDirToAppPool", "AppPoolAssigned. objVdir.Name=""" & objVdir.Name & """, objVdir.Path=""" & objVdir.Path)
 
                 Else
                     Log.WriteLine("AssignVDirToAppPool", "Only virtual directories can be assigned to application pools")
                 End If
+                objVdir.Dispose()
 
             Catch ex As Exception
                 Log.WriteLine("AssignVDirToAppPool", "Failed in AssignVDirToAppPool with the following exception: " & ex.Message)
@@ -281,6 +285,7 @@ Public Class WebSetup
             Dim RegSubKey As Microsoft.Win32.RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\InetStp")
             Dim sMajorVersion As String = RegSubKey.GetValue("MajorVersion")
             Dim sMinorVersion As String = RegSubKey.GetValue("MinorVersion")
+            RegSubKey.Close()
             ' Grants go to IIS_IUSRS when the installed IIS major version is above 6,
             ' otherwise to ASPNET.
             Dim sAccount As String = IIf(sMajorVersion > 6, "IIS_IUSRS", "ASPNET")
