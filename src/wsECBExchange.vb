@@ -28,7 +28,7 @@ Public Class wsECBExchange
         ' are returned, possibly none.
         Try
 
-            For Each xel2 As XElement In xel.Elements("{http://www.ecb.int/vocabulary/2002-08-01/eurofxref}Cube")
+            For Each xel2 As XElement In xel.<ns2:Cube>
                 Dim ReferenceRate As New ReferenceRate
                 ReferenceRate.Currency = xel2.@<currency>
                 ReferenceRate.Rate = Common.StringToDouble(xel2.@<rate>)
