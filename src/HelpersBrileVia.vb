@@ -247,7 +247,7 @@ Public Class WebSetup
 
                 Dim objVdir As DirectoryEntry = New DirectoryEntry(metabasePath)
 
-                Dim schemaName As String = objVdir.SchemaClassName.ToString()
+                Dim schemaName As String = objVdir.SchemaClassName
 
                 ' Accepts any schema class ending in "VirtualDir", for example
                 ' "IIsWebVirtualDir".
